@@ -7,6 +7,8 @@ Imports System.Text.RegularExpressions
 
 Public Class UpdateManager
     Public Shared Property EnableSelfUpdate As Boolean = True
+    ' The update and account server; every address below is built from it.
+    Public Shared Property ServerAddress As String = "https://updates.example/"
 
     Private Shared Function GetMetadataFilePath() As String
         ' CommonApplicationData is shared by all users on the machine.
@@ -181,15 +183,15 @@ Public Class UpdateManager
 
         ' Root manifests are fetched only when absent; existing ones are never refreshed here.
         If Not File.Exists(Path.Combine(evrinixInstallDirectory, "Evrinix-Core.vsto")) Then
-            wc.DownloadFile("https://updates.example/coreL/Evrinix-Core.vsto", Path.Combine(evrinixInstallDirectory, "Evrinix-Core.vsto"))
+            wc.DownloadFile(ServerAddress & "coreL/Evrinix-Core.vsto", Path.Combine(evrinixInstallDirectory, "Evrinix-Core.vsto"))
         End If
 
         If Not File.Exists(Path.Combine(evrinixInstallDirectory, "Evrinix-Word.vsto")) Then
-            wc.DownloadFile("https://updates.example/coreL/Evrinix-Word.vsto", Path.Combine(evrinixInstallDirectory, "Evrinix-Word.vsto"))
+            wc.DownloadFile(ServerAddress & "coreL/Evrinix-Word.vsto", Path.Combine(evrinixInstallDirectory, "Evrinix-Word.vsto"))
         End If
 
         If Not File.Exists(Path.Combine(evrinixInstallDirectory, "SFPC", "Shell FPC.vsto")) Then
-            wc.DownloadFile("https://updates.example/coreL/SFPC/Shell%20FPC.vsto", Path.Combine(evrinixInstallDirectory, "SFPC", "Shell FPC.vsto"))
+            wc.DownloadFile(ServerAddress & "coreL/SFPC/Shell%20FPC.vsto", Path.Combine(evrinixInstallDirectory, "SFPC", "Shell FPC.vsto"))
         End If
     End Sub
 
@@ -202,7 +204,7 @@ Public Class UpdateManager
     Public Shared Function DownloadLatestUpdates(Optional products As List(Of String) = Nothing) As List(Of String)
         Dim installerList As List(Of String) = New List(Of String)
         Dim baseInstallPath = GetEvrinixInstallDirectory()
-        Dim webAppUri As String = "https://updates.example/coreL/Application%20Files/"
+        Dim webAppUri As String = ServerAddress & "coreL/Application%20Files/"
         Dim productList As List(Of String)
 
         If products IsNot Nothing Then
@@ -236,7 +238,7 @@ Public Class UpdateManager
     Public Shared Function DownloadLatestUpdatesForShellFpc() As List(Of String)
         Dim installerList As List(Of String) = New List(Of String)
         Dim baseInstallPath = Path.Combine(GetEvrinixInstallDirectory(), "SFPC")
-        Dim webAppUri As String = "https://updates.example/coreL/SFPC/Application%20Files/"
+        Dim webAppUri As String = ServerAddress & "coreL/SFPC/Application%20Files/"
         Dim appPathList As List(Of String) = GetNewestWebDirectories(webAppUri, New List(Of String) From {"Shell FPC"})
 
         For Each appPath As String In appPathList
