@@ -1,0 +1,43 @@
+Imports System.IO
+Imports Xunit
+
+Public Class InstallTests
+    Inherits StandInTest
+
+    Private Shared ReadOnly Store As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Apps", "2.0")
+
+    Public Sub New()
+        ' A non-empty store, so the background check polls for the new install.
+        If Directory.Exists(Store) Then Directory.Delete(Store, True)
+        Directory.CreateDirectory(Path.Combine(Store, "earlier install"))
+    End Sub
+
+    Private Shared Sub AssertInstalled(activity As String, folder As String, ParamArray arguments As String())
+        Assert.Equal({activity & ": Initializing", activity & ": Successful"}, ActivityRecord(2))
+        Assert.Equal(arguments, File.ReadAllLines(Path.Combine(Store, folder, "arguments")))
+    End Sub
+
+    <Fact>
+    Public Sub Install_Excel_RunsTheInstallerOnTheBuiltInManifest()
+        VSTO_Installation.Install_Excel()
+        AssertInstalled("Installation - Excel", "Addin-Core", "/install", "https://downloads.addins.example/core/Addin-Core.vsto")
+    End Sub
+
+    <Fact>
+    Public Sub Install_Word_RunsTheInstallerOnAGivenManifest_Silently()
+        VSTO_Installation.Install_Word("/tmp/Evrinix-Word.vsto", True)
+        AssertInstalled("Installation - Word", "Evrinix-Word", "/install", "/tmp/Evrinix-Word.vsto", "/silent")
+    End Sub
+
+    <Fact>
+    Public Sub Install_ShellFpc_QuotesAGivenManifestWithASpace()
+        VSTO_Installation.Install_ShellFpc("/tmp/Evrinix Install/Shell FPC.vsto", True)
+        AssertInstalled("Installation - Shell FPC", "Shell FPC", "/install", "/tmp/Evrinix Install/Shell FPC.vsto", "/silent")
+    End Sub
+
+    <Fact>
+    Public Sub TryInstallExcel_LogsATimeout_WhenNoNewInstallAppears()
+        Assert.True(VSTO_Installation.TryInstallExcel("/bin/true", Nothing, False))
+        Assert.Equal({"Installation - Excel: Initializing", "Installation - Excel: Install detection timeout."}, ActivityRecord(2, 15))
+    End Sub
+End Class
