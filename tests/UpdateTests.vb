@@ -30,9 +30,9 @@ Public Class UpdateTests
         Assert.Equal("Stand-in manifest of Evrinix-Core 1.0.0.10", File.ReadAllText(manifests(0)).Trim())
         Dim core = Path.Combine(InstallRoot, "Application Files", "Evrinix-Core_1_0_0_10")
         Assert.True(File.Exists(Path.Combine(core, "Evrinix-Core.dll.deploy")))
-        Assert.True(File.Exists(Path.Combine(core, "bin", "Evrinix-Core.dll.config.deploy")))
+        Assert.True(File.Exists(Path.Combine(core, "Resources", "Evrinix-Core.dll.config.deploy")))
         Assert.False(Directory.Exists(Path.Combine(InstallRoot, "Application Files", "Evrinix-Core_1_0_0_9")))
-        Assert.True(File.Exists(Path.Combine(InstallRoot, "Application Files", "Control Panel_1_0_0_1", "bin", "Control Panel.dll.config.deploy")))
+        Assert.True(File.Exists(Path.Combine(InstallRoot, "Application Files", "Control Panel_1_0_0_1", "Resources", "Control Panel.dll.config.deploy")))
 
         Assert.Empty(UpdateManager.DownloadLatestUpdates(New List(Of String) From {"Core"}))
     End Sub
@@ -45,7 +45,7 @@ Public Class UpdateTests
 
         Assert.Equal({Path.Combine(InstallRoot, "SFPC", "Shell FPC.vsto")}, manifests)
         Assert.Equal("Stand-in manifest of Shell FPC 1.0.0.2", File.ReadAllText(manifests(0)).Trim())
-        Assert.True(File.Exists(Path.Combine(InstallRoot, "SFPC", "Application Files", "Shell FPC_1_0_0_2", "bin", "Shell FPC.dll.config.deploy")))
+        Assert.True(File.Exists(Path.Combine(InstallRoot, "SFPC", "Application Files", "Shell FPC_1_0_0_2", "Resources", "Shell FPC.dll.config.deploy")))
         Assert.Empty(UpdateManager.DownloadLatestUpdatesForShellFpc())
     End Sub
 
