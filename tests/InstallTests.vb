@@ -36,6 +36,17 @@ Public Class InstallTests
     End Sub
 
     <Fact>
+    Public Sub Install_Word_StillRuns_WhenTheActivityCannotBeSent()
+        UpdateManager.ServerAddress = "http://127.0.0.1:1/"
+        Try
+            VSTO_Installation.Install_Word()
+        Finally
+            UpdateManager.ServerAddress = "http://127.0.0.1:18480/"
+        End Try
+        Assert.True(File.Exists(Path.Combine(Store, "Addin-Word", "arguments")))
+    End Sub
+
+    <Fact>
     Public Sub TryInstallExcel_LogsATimeout_WhenNoNewInstallAppears()
         Assert.True(VSTO_Installation.TryInstallExcel("/bin/true", Nothing, False))
         Assert.Equal({"Installation - Excel: Initializing", "Installation - Excel: Install detection timeout."}, ActivityRecord(2, 15))
