@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Threading
 Imports Xunit
 
 Public Class InstallTests
@@ -38,11 +39,9 @@ Public Class InstallTests
     <Fact>
     Public Sub Install_Word_StillRuns_WhenTheActivityCannotBeSent()
         UpdateManager.ServerAddress = "http://127.0.0.1:1/"
-        Try
-            VSTO_Installation.Install_Word()
-        Finally
-            UpdateManager.ServerAddress = "http://127.0.0.1:18480/"
-        End Try
+        VSTO_Installation.Install_Word()
+        ' Lets the background check send its record to nowhere too, not to the next test's server.
+        Thread.Sleep(500)
         Assert.True(File.Exists(Path.Combine(Store, "Addin-Word", "arguments")))
     End Sub
 

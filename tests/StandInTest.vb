@@ -15,11 +15,11 @@ Public MustInherit Class StandInTest
 
     Shared Sub New()
         Environment.SetEnvironmentVariable("PATH", Stubs & ":" & Environment.GetEnvironmentVariable("PATH"))
-        UpdateManager.ServerAddress = "http://127.0.0.1:18480/"
     End Sub
 
     Protected Sub New()
         If Directory.Exists(Evrinix) Then Directory.Delete(Evrinix, True)
+        UpdateManager.ServerAddress = "http://127.0.0.1:18480/"
         File.WriteAllText(Path.Combine(Stubs, "run", "activity.log"), "")
     End Sub
 
