@@ -228,8 +228,15 @@ Public Class UpdateManager
                 Continue For
             End If
 
-            Dim vstoPath = DownloadRecursive(appPath, baseInstallPath)
-            installerList.Add(vstoPath)
+            ' A download that fails midway removes its version folder, which would else count as
+            ' installed next time.
+            Try
+                Dim vstoPath = DownloadRecursive(appPath, baseInstallPath)
+                installerList.Add(vstoPath)
+            Catch
+                If Directory.Exists(localApp) Then Directory.Delete(localApp, True)
+                Throw
+            End Try
         Next
 
         Return installerList
@@ -248,8 +255,13 @@ Public Class UpdateManager
                 Continue For
             End If
 
-            Dim vstoPath = DownloadRecursive(appPath, baseInstallPath, "/SFPC/")
-            installerList.Add(vstoPath)
+            Try
+                Dim vstoPath = DownloadRecursive(appPath, baseInstallPath, "/SFPC/")
+                installerList.Add(vstoPath)
+            Catch
+                If Directory.Exists(localApp) Then Directory.Delete(localApp, True)
+                Throw
+            End Try
         Next
 
         Return installerList

@@ -38,6 +38,22 @@ Public Class UpdateTests
     End Sub
 
     <Fact>
+    Public Sub DownloadLatestUpdates_FetchesAVersionAgain_AfterADownloadFailedMidway()
+        UpdateManager.PrepareInstallDirectory()
+        ' A broken link, listed by the stand-in server but not delivered.
+        Dim missing = Path.Combine(Stubs, "www", "coreL", "Application Files", "Evrinix-Core_1_0_0_10", "missing.deploy")
+        Process.Start("ln", $"-s nowhere ""{missing}""").WaitForExit()
+        Try
+            Assert.Throws(Of Net.WebException)(Function() UpdateManager.DownloadLatestUpdates(New List(Of String) From {"Core"}))
+        Finally
+            File.Delete(missing)
+        End Try
+
+        Assert.Equal({Path.Combine(InstallRoot, "Evrinix-Core.vsto")}, UpdateManager.DownloadLatestUpdates(New List(Of String) From {"Core"}))
+        Assert.True(File.Exists(Path.Combine(InstallRoot, "Application Files", "Evrinix-Core_1_0_0_10", "Resources", "Evrinix-Core.dll.config.deploy")))
+    End Sub
+
+    <Fact>
     Public Sub DownloadLatestUpdatesForShellFpc_MirrorsItsNewestVersionUnderSfpc()
         UpdateManager.PrepareInstallDirectory()
 
