@@ -83,11 +83,11 @@ Public Module VSTO_Installation
             Dim installDirCount As Integer = Utilities.CountDirectoriesInAppData()
             Dim installCommand As String = "/install "
             ' Nothing selects the built-in default manifest address. Any other value is passed to
-            ' the installer unchanged.
+            ' the installer in quotes, so a path with spaces stays one argument.
             If manifestPath Is Nothing Then
                 installCommand &= "https://downloads.addins.example/core/Addin-Core.vsto"
             Else
-                installCommand &= manifestPath
+                installCommand &= $"""{manifestPath}"""
             End If
             If silent = True Then
                 installCommand &= " /silent"
@@ -157,7 +157,7 @@ Public Module VSTO_Installation
             If manifestPath Is Nothing Then
                 installCommand &= "https://downloads.addins.example/core/Addin-Word.vsto"
             Else
-                installCommand &= manifestPath
+                installCommand &= $"""{manifestPath}"""
             End If
             If silent = True Then
                 installCommand &= " /silent"
@@ -211,8 +211,8 @@ Public Module VSTO_Installation
             If manifestPath Is Nothing Then
                 installCommand &= "https://downloads.addins.example/coreL/Shell%20FPC.vsto"
             Else
-                ' Only this variant wraps a caller-supplied manifest in quotes, which keeps a path
-                ' with spaces as one argument. The default address uses %20 for its space instead.
+                ' The quotes keep a path with spaces as one argument. The default address uses %20
+                ' for its space instead.
                 installCommand &= $"""{manifestPath}"""
             End If
             If silent = True Then

@@ -25,9 +25,15 @@ Public Class InstallTests
     End Sub
 
     <Fact>
-    Public Sub Install_Word_RunsTheInstallerOnAGivenManifest_Silently()
-        VSTO_Installation.Install_Word("/tmp/Evrinix-Word.vsto", True)
-        AssertInstalled("Installation - Word", "Evrinix-Word", "/install", "/tmp/Evrinix-Word.vsto", "/silent")
+    Public Sub Install_Excel_QuotesAGivenManifestWithASpace()
+        VSTO_Installation.Install_Excel("/tmp/Evrinix Install/Evrinix-Core.vsto")
+        AssertInstalled("Installation - Excel", "Evrinix-Core", "/install", "/tmp/Evrinix Install/Evrinix-Core.vsto")
+    End Sub
+
+    <Fact>
+    Public Sub Install_Word_RunsTheInstallerOnAGivenManifestWithASpace_Silently()
+        VSTO_Installation.Install_Word("/tmp/Evrinix Install/Evrinix-Word.vsto", True)
+        AssertInstalled("Installation - Word", "Evrinix-Word", "/install", "/tmp/Evrinix Install/Evrinix-Word.vsto", "/silent")
     End Sub
 
     <Fact>
