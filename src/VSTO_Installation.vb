@@ -288,11 +288,16 @@ Public Module VSTO_Installation
         End If
     End Function
     Private Function SearchProgramFiles() As String
-        ' There is no Exists check here, and the whole tree is searched recursively. Any exception
-        ' from GetFiles therefore reaches the Install_ caller instead of falling through to the
-        ' next search.
-        Dim fileList() As String = System.IO.Directory.GetFiles(Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFiles),
+        ' There is no Exists check here, and the whole tree is searched recursively. A subfolder
+        ' that can't be read falls through to the next search; any other exception from GetFiles
+        ' reaches the Install_ caller.
+        Dim fileList() As String
+        Try
+            fileList = System.IO.Directory.GetFiles(Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFiles),
                  "*VSTOInstaller.exe", IO.SearchOption.AllDirectories)
+        Catch ex As UnauthorizedAccessException
+            Return Nothing
+        End Try
         If fileList.Count > 0 Then
             Return fileList.First.Replace(" (x86)", "")
         Else
@@ -300,8 +305,13 @@ Public Module VSTO_Installation
         End If
     End Function
     Private Function SearchProgramFiles_X86() As String
-        Dim fileList() As String = System.IO.Directory.GetFiles(Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFilesX86),
+        Dim fileList() As String
+        Try
+            fileList = System.IO.Directory.GetFiles(Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFilesX86),
                  "*VSTOInstaller.exe", IO.SearchOption.AllDirectories)
+        Catch ex As UnauthorizedAccessException
+            Return Nothing
+        End Try
         If fileList.Count > 0 Then
             Return fileList.First
         Else
