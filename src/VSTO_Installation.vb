@@ -109,6 +109,7 @@ Public Module VSTO_Installation
             ' Blocks the calling thread until the installer exits. The exit code is not examined.
             ' Success is judged only by the directory check below.
             installerProcess.WaitForExit()
+            installerProcess.Dispose()
 
             ' Created unstarted and started just before returning, so the caller gets True while
             ' the check is still running. Every exception is caught inside, so the task never ends
@@ -176,6 +177,7 @@ Public Module VSTO_Installation
             Dim installerProcess As Process = Process.Start(startInfo)
             installerProcess.EnableRaisingEvents = True
             installerProcess.WaitForExit()
+            installerProcess.Dispose()
 
             Dim verificationTask As New Task(Sub()
                                                  Try
@@ -232,6 +234,7 @@ Public Module VSTO_Installation
             Dim installerProcess As Process = Process.Start(startInfo)
             installerProcess.EnableRaisingEvents = True
             installerProcess.WaitForExit()
+            installerProcess.Dispose()
 
             Dim verificationTask As New Task(Sub()
                                                  Try
