@@ -25,8 +25,7 @@ Public Class UpdateManager
 
     Private Shared Function CheckMetadataFileExists() As Boolean
         Dim strFile = GetMetadataFilePath()
-        Dim fileEntries = File.Exists(strFile)
-        Return fileEntries
+        Return File.Exists(strFile)
     End Function
 
     Public Shared Sub CreateMetadataFile()
@@ -280,7 +279,7 @@ Public Class UpdateManager
                 processInfo.CreateNoWindow = True
                 ' Not waited on, so several installs may start at once and this method returns
                 ' immediately.
-                Dim run As Process = Process.Start(processInfo)
+                Process.Start(processInfo)
             End If
         Next
     End Sub
@@ -385,12 +384,11 @@ Public Class UpdateManager
 
                 Dim MyWebClient As New WebClient()
 
-                Dim myStringWebResource As String = strFullUrl
                 ' The text after the last occurrence of installSubDir becomes the local relative
                 ' path. For example ".../coreL/Application%20Files/Word_1_2/a.dll.deploy" gives
                 ' "Application%20Files/Word_1_2/a.dll.deploy", which is unescaped to "Application
                 ' Files\Word_1_2\a.dll.deploy" under the root.
-                Dim parts = Split(myStringWebResource, installSubDir).Last().Split("/"c)
+                Dim parts = Split(strFullUrl, installSubDir).Last().Split("/"c)
                 Dim filenamePath = String.Join("/", parts)
                 Dim directoryPath = String.Join("/", parts.Take(parts.Count() - 1))
 
