@@ -16,10 +16,10 @@ Public Class UpdateManager
     End Function
 
     ''' <summary>
-    ''' uri holds the whole anchor markup, not only the href, paired with its listing date.
+    ''' Anchor holds the whole anchor markup, not only the href, paired with its listing date.
     ''' </summary>
     Private Class Link
-        Public Property uri As String
+        Public Property Anchor As String
         Public Property [DateTime] As DateTime
     End Class
 
@@ -328,17 +328,17 @@ Public Class UpdateManager
         For i As Integer = 0 To matches.Count - 1 - 1
             mappedlinks.Add(New Link() With
                 {
-                    .uri = matches(i + 1).Value,
+                    .Anchor = matches(i + 1).Value,
                     .DateTime = strDates(i)
                 })
         Next
 
         For Each strPattern As String In strMatchPattern
-            Dim matchedLinks = mappedlinks.Where(Function(x) x.uri.Contains(strPattern))
+            Dim matchedLinks = mappedlinks.Where(Function(x) x.Anchor.Contains(strPattern))
             ' A substring match on the whole anchor markup, not only the href. First() throws
             ' InvalidOperationException when no anchor contains the product name, so every
             ' requested product must appear in the listing.
-            strReturn.Add(matchedLinks.OrderByDescending(Function(x) x.DateTime).First().uri)
+            strReturn.Add(matchedLinks.OrderByDescending(Function(x) x.DateTime).First().Anchor)
         Next
 
         For Each strWebPath As String In strReturn
