@@ -325,7 +325,7 @@ Public Class UpdateManager
         ' The first anchor gets no date; anchor i+1 is paired with date i. This relies on the
         ' listing having exactly one date per anchor after the first, in the same order. Fewer
         ' dates throw ArgumentOutOfRangeException.
-        For i As Integer = 0 To matches.Count - 1 - 1
+        For i As Integer = 0 To matches.Count - 2
             mappedlinks.Add(New Link() With
                 {
                     .Anchor = matches(i + 1).Value,
