@@ -1,8 +1,6 @@
 Imports System.IO
 Imports System.Runtime.InteropServices
 Imports System.Threading
-Imports System.Security.Cryptography
-Imports System.Windows
 
 
 ''' <summary>
